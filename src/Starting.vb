@@ -50,7 +50,7 @@ Module Starting
             DownloadPatch(UpdateUrl)
         Catch excp As Exception
             Try
-                DownloadPatch("http://www.updates.example/ergon")
+                DownloadPatch("https://www.updates.example/ergon")
             Catch expPatch As Exception
                 Mem.ShowMsg(expPatch)
                 Exit Sub
@@ -139,9 +139,10 @@ Module Starting
     Private Sub DownloadPatch(ByVal UpdateUrl As String)
         Dim s As String
         Dim Url As String = UpdateUrl + "/?action=jplus.web.actions.res&src=deploy/spesometro.zip"
-        Dim Zip As ZipInputStream = New ZipInputStream(PostRequest(Url, ""))
-        s = AppDomain.CurrentDomain.BaseDirectory()
-        Unzip(s, Zip)
+        Using Zip As ZipInputStream = New ZipInputStream(PostRequest(Url, ""))
+            s = AppDomain.CurrentDomain.BaseDirectory()
+            Unzip(s, Zip)
+        End Using
     End Sub
     Private Sub Unzip(ByVal startPath As String, ByVal zis As ZipInputStream)
         Dim tmpEntry As ZipEntry
@@ -165,15 +166,16 @@ Module Starting
 
                 If fileName.Length > 0 Then
 
-                    Dim fs As New IO.FileStream(entryPath, FileMode.Create)
-                    Dim i As Integer
-                    i = zis.ReadByte
-                    While i <> -1
-                        fs.WriteByte(Convert.ToByte(i))
+                    Using fs As New IO.FileStream(entryPath, FileMode.Create)
+                        Dim i As Integer
                         i = zis.ReadByte
-                    End While
-                    fs.Flush()
-                    fs.Close()
+                        While i <> -1
+                            fs.WriteByte(Convert.ToByte(i))
+                            i = zis.ReadByte
+                        End While
+                        fs.Flush()
+                        fs.Close()
+                    End Using
                 End If
             End If
             tmpEntry = zis.GetNextEntry
