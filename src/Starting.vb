@@ -137,11 +137,9 @@ Module Starting
     End Sub
 
     Private Sub DownloadPatch(ByVal UpdateUrl As String)
-        Dim s As String
         Dim Url As String = UpdateUrl + "/?action=jplus.web.actions.res&src=deploy/spesometro.zip"
         Using Zip As ZipInputStream = New ZipInputStream(PostRequest(Url, ""))
-            s = AppDomain.CurrentDomain.BaseDirectory()
-            Unzip(s, Zip)
+            Unzip(AppDomain.CurrentDomain.BaseDirectory(), Zip)
         End Using
     End Sub
     Private Sub Unzip(ByVal startPath As String, ByVal zis As ZipInputStream)
